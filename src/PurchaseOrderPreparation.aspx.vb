@@ -253,6 +253,7 @@ Public Class PharmacyStore_PurchaseOrderPreparation
  If(Integer.TryParse(CStr(row.Field(Of String)("Slno")), 0) = True, Integer.Parse(CStr(row.Field(Of String)("Slno"))), Integer.MinValue) _
 ).ThenBy(Function(row) row.Field(Of String)("SupplierName") _
 ).ThenBy(Function(row) row.Field(Of String)("ItemName")).CopyToDataTable()
+            Session("OrderItems") = _dtOrderItemsFinal
             rptOrderItems.DataSource = _dtOrderItemsFinal
             rptOrderItems.DataBind()
 
@@ -732,9 +733,9 @@ Public Class PharmacyStore_PurchaseOrderPreparation
             End If
             Dim _selectedData As DataRow()
 
-            _dtFullData = _PSBLL.GetOrderPrepData(storeCounter, ReorderLevelType, _genericCode, "", "", "")
+            _dtFullData = HttpContext.Current.Session("OrderItems")
 
-            _selectedData = _dtFullData.Select("CM_CODE='" & _genericCode & "' and IT_CODE <>'" & itcode & "'")
+            _selectedData = _dtFullData.Select("CMCODE='" & _genericCode & "' and ItemCode <>'" & itcode & "'")
 
             If _selectedData.Count > 0 Then
 
