@@ -310,7 +310,7 @@ Public Class PharmacyStore_PurchaseOrderPreparation
                             End If
 
 
-                            sb.AppendLine("<li title='" & StrConv(_row.Item("SUC_NAME"), VbStrConv.ProperCase) & "' ><a  href='javascript:void(0)' onclick=""javascript:InsertSupplier('" & StrConv(_row.Item("SUC_NAME"), VbStrConv.ProperCase) & "','" & _row.Item("SU_CODE") & "', '" & HttpUtility.HtmlAttributeEncode(HttpUtility.JavaScriptStringEncode(Trim(paramData("CtrlId")))) & "');"">" & Regex.Replace(StrConv(_row.Item("SUC_NAME"), VbStrConv.ProperCase), Regex.Escape(paramData("sFilter")), "<span style='color:red'>" & HttpUtility.HtmlEncode(paramData("sFilter")).Replace("$", "$$") & "</span>", RegexOptions.IgnoreCase) & "</a></li>")
+                            sb.AppendLine("<li title='" & HttpUtility.HtmlAttributeEncode(StrConv(_row.Item("SUC_NAME"), VbStrConv.ProperCase)) & "' ><a  href='javascript:void(0)' onclick=""javascript:InsertSupplier('" & HttpUtility.HtmlAttributeEncode(HttpUtility.JavaScriptStringEncode(StrConv(_row.Item("SUC_NAME"), VbStrConv.ProperCase))) & "','" & _row.Item("SU_CODE") & "', '" & HttpUtility.HtmlAttributeEncode(HttpUtility.JavaScriptStringEncode(Trim(paramData("CtrlId")))) & "');"">" & Regex.Replace(HttpUtility.HtmlEncode(StrConv(_row.Item("SUC_NAME"), VbStrConv.ProperCase)), Regex.Escape(HttpUtility.HtmlEncode(paramData("sFilter"))), "<span style='color:red'>" & HttpUtility.HtmlEncode(paramData("sFilter")).Replace("$", "$$") & "</span>", RegexOptions.IgnoreCase) & "</a></li>")
                             _count = _count + 1
                         Next
                         sb.AppendLine("</Ul>")
@@ -328,7 +328,7 @@ Public Class PharmacyStore_PurchaseOrderPreparation
                         For Each _row As DataRow In _dt.Rows
 
 
-                            sb.AppendLine("<li title='" & StrConv(_row.Item("MGC_DESC"), VbStrConv.ProperCase) & "' ><a  href='javascript:void(0)' onclick=""javascript:InsertMedGroup('" & StrConv(_row.Item("MGC_DESC"), VbStrConv.ProperCase) & "','" & _row.Item("MG_CODE") & "', '" & HttpUtility.HtmlAttributeEncode(HttpUtility.JavaScriptStringEncode(Trim(paramData("CtrlId")))) & "');"">" & Regex.Replace(StrConv(_row.Item("MGC_DESC") & " (" & _row.Item("MGC_ALIAS") & ")", VbStrConv.ProperCase), Regex.Escape(paramData("sFilter")), "<span style='color:red'>" & HttpUtility.HtmlEncode(StrConv(paramData("sFilter"), VbStrConv.ProperCase)).Replace("$", "$$") & "</span>", RegexOptions.IgnoreCase) & "</a></li>")
+                            sb.AppendLine("<li title='" & HttpUtility.HtmlAttributeEncode(StrConv(_row.Item("MGC_DESC"), VbStrConv.ProperCase)) & "' ><a  href='javascript:void(0)' onclick=""javascript:InsertMedGroup('" & HttpUtility.HtmlAttributeEncode(HttpUtility.JavaScriptStringEncode(StrConv(_row.Item("MGC_DESC"), VbStrConv.ProperCase))) & "','" & _row.Item("MG_CODE") & "', '" & HttpUtility.HtmlAttributeEncode(HttpUtility.JavaScriptStringEncode(Trim(paramData("CtrlId")))) & "');"">" & Regex.Replace(HttpUtility.HtmlEncode(StrConv(_row.Item("MGC_DESC") & " (" & _row.Item("MGC_ALIAS") & ")", VbStrConv.ProperCase)), Regex.Escape(HttpUtility.HtmlEncode(paramData("sFilter"))), "<span style='color:red'>" & HttpUtility.HtmlEncode(StrConv(paramData("sFilter"), VbStrConv.ProperCase)).Replace("$", "$$") & "</span>", RegexOptions.IgnoreCase) & "</a></li>")
 
                         Next
                         sb.AppendLine("</Ul>")
@@ -347,7 +347,7 @@ Public Class PharmacyStore_PurchaseOrderPreparation
                         For Each _row As DataRow In _dt.Rows
 
 
-                            sb.AppendLine("<li title='" & StrConv(_row.Item("MCC_DESC"), VbStrConv.ProperCase) & "' ><a  href='javascript:void(0)' onclick=""javascript:InsertMedCategory('" & StrConv(_row.Item("MCC_DESC"), VbStrConv.ProperCase) & "','" & _row.Item("MC_CODE") & "', '" & HttpUtility.HtmlAttributeEncode(HttpUtility.JavaScriptStringEncode(Trim(paramData("CtrlId")))) & "');"">" & Regex.Replace(StrConv(_row.Item("MCC_DESC") & " (" & _row.Item("MCC_ALIAS") & ")", VbStrConv.ProperCase), Regex.Escape(paramData("sFilter")), "<span style='color:red'>" & HttpUtility.HtmlEncode(StrConv(paramData("sFilter"), VbStrConv.ProperCase)).Replace("$", "$$") & "</span>", RegexOptions.IgnoreCase) & "</a></li>")
+                            sb.AppendLine("<li title='" & HttpUtility.HtmlAttributeEncode(StrConv(_row.Item("MCC_DESC"), VbStrConv.ProperCase)) & "' ><a  href='javascript:void(0)' onclick=""javascript:InsertMedCategory('" & HttpUtility.HtmlAttributeEncode(HttpUtility.JavaScriptStringEncode(StrConv(_row.Item("MCC_DESC"), VbStrConv.ProperCase))) & "','" & _row.Item("MC_CODE") & "', '" & HttpUtility.HtmlAttributeEncode(HttpUtility.JavaScriptStringEncode(Trim(paramData("CtrlId")))) & "');"">" & Regex.Replace(HttpUtility.HtmlEncode(StrConv(_row.Item("MCC_DESC") & " (" & _row.Item("MCC_ALIAS") & ")", VbStrConv.ProperCase)), Regex.Escape(HttpUtility.HtmlEncode(paramData("sFilter"))), "<span style='color:red'>" & HttpUtility.HtmlEncode(StrConv(paramData("sFilter"), VbStrConv.ProperCase)).Replace("$", "$$") & "</span>", RegexOptions.IgnoreCase) & "</a></li>")
                         Next
                         sb.AppendLine("</Ul>")
                     Else
@@ -366,7 +366,7 @@ Public Class PharmacyStore_PurchaseOrderPreparation
                         For Each _row As DataRow In _dt.Rows
 
 
-                            sb.AppendLine("<li title='" & StrConv(_row.Item("CMC_DESC"), VbStrConv.ProperCase) & "' ><a  href='javascript:void(0)' onclick=""javascript:InsertGenComb('" & StrConv(_row.Item("CMC_DESC"), VbStrConv.ProperCase) & "','" & _row.Item("CM_CODE") & "', '" & HttpUtility.HtmlAttributeEncode(HttpUtility.JavaScriptStringEncode(Trim(paramData("CtrlId")))) & "');"">" & Regex.Replace(StrConv(_row.Item("CMC_DESC") & " (" & _row.Item("CMC_ALIAS") & ")", VbStrConv.ProperCase), Regex.Escape(paramData("sFilter")), "<span style='color:red'>" & HttpUtility.HtmlEncode(StrConv(paramData("sFilter"), VbStrConv.ProperCase)).Replace("$", "$$") & "</span>", RegexOptions.IgnoreCase) & "</a></li>")
+                            sb.AppendLine("<li title='" & HttpUtility.HtmlAttributeEncode(StrConv(_row.Item("CMC_DESC"), VbStrConv.ProperCase)) & "' ><a  href='javascript:void(0)' onclick=""javascript:InsertGenComb('" & HttpUtility.HtmlAttributeEncode(HttpUtility.JavaScriptStringEncode(StrConv(_row.Item("CMC_DESC"), VbStrConv.ProperCase))) & "','" & _row.Item("CM_CODE") & "', '" & HttpUtility.HtmlAttributeEncode(HttpUtility.JavaScriptStringEncode(Trim(paramData("CtrlId")))) & "');"">" & Regex.Replace(HttpUtility.HtmlEncode(StrConv(_row.Item("CMC_DESC") & " (" & _row.Item("CMC_ALIAS") & ")", VbStrConv.ProperCase)), Regex.Escape(HttpUtility.HtmlEncode(paramData("sFilter"))), "<span style='color:red'>" & HttpUtility.HtmlEncode(StrConv(paramData("sFilter"), VbStrConv.ProperCase)).Replace("$", "$$") & "</span>", RegexOptions.IgnoreCase) & "</a></li>")
                         Next
                         sb.AppendLine("</Ul>")
                     Else
@@ -588,7 +588,7 @@ Public Class PharmacyStore_PurchaseOrderPreparation
                     sb.Append("<tr>")
                     sb.Append("<td>" & _gen.GetDateString(_row("POD_DATE"), "dd/MM/yyyy") & "</td>")
                     sb.Append("<td>" & _row("PO_NO") & "</td>")
-                    sb.Append("<td>" & _row("SUC_NAME") & "</td>")
+                    sb.Append("<td>" & HttpUtility.HtmlEncode(_row("SUC_NAME")) & "</td>")
                     sb.Append("<td>" & _row("PON_ACTQTY") & "</td>")
                     sb.Append("<td>" & _row("pdn_supqty") & "</td>")
                     sb.Append("<td>" & _row("PENDING_QTY") & "</td>")
@@ -638,7 +638,7 @@ Public Class PharmacyStore_PurchaseOrderPreparation
                     sb.Append("<tr>")
                     sb.Append("<td>" & _gen.GetDateString(_row("or_date"), "dd/MM/yyyy") & "</td>")
                     sb.Append("<td>" & _row("in_no") & "</td>")
-                    sb.Append("<td>" & _row("SUC_NAME") & "</td>")
+                    sb.Append("<td>" & HttpUtility.HtmlEncode(_row("SUC_NAME")) & "</td>")
                     sb.Append("<td>" & _row("orn_manual") & "</td>")
                     sb.Append("<td>" & _row("orn_free") & "</td>")
                     sb.Append("<td>" & Math.Round(_row("PDN_RATE"), 2) & "</td>")
@@ -684,7 +684,7 @@ Public Class PharmacyStore_PurchaseOrderPreparation
                     sb.Append("<tr>")
                     sb.Append("<td>" & _gen.GetDateString(_row("POD_DATE"), "dd/MM/yyyy") & "</td>")
                     sb.Append("<td>" & _row("PO_NO") & "</td>")
-                    sb.Append("<td>" & _row("SUC_NAME") & "</td>")
+                    sb.Append("<td>" & HttpUtility.HtmlEncode(_row("SUC_NAME")) & "</td>")
                     sb.Append("<td>" & _row("PON_ACTQTY") & "</td>")
                     sb.Append("<td>" & _row("PON_ACTFREE") & "</td>")
                     sb.Append("<td>" & Math.Round(_row("PDN_RATE"), 2) & "</td>")

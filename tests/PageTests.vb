@@ -95,14 +95,17 @@ Public Class PageTests
     Public Sub LoadAjax_ListsTheMatchingRowsOfEachType()
         Dim k = Site.NewKey(), _browser As New Site()
         _browser.SignIn(k)
-        Site.Sql("INSERT INTO ph_supplier VALUES (@p0, @p0 || ' Pharma')", k & "S")
-        Site.Sql("INSERT INTO ph_medgroup VALUES (@p0, @p0 || ' group', 'grp')", k & "M")
+        Site.Sql("INSERT INTO ph_supplier VALUES (@p0, @p0 || ' O''Neil')", k & "S")
+        Site.Sql("INSERT INTO ph_medgroup VALUES (@p0, @p0 || ' O''Neil', 'grp')", k & "M")
+        Site.Sql("INSERT INTO ph_medcategory VALUES (@p0, @p0 || ' O''Neil', 'cat')", k & "C")
+        Site.Sql("INSERT INTO ph_generic VALUES (@p0, @p0 || ' O''Neil', 'gen')", k & "G")
         Site.AddItem(k, k & "A", k & "C", k & "G", 0, 0, 0, 0, 0)
         For Each _case In {({"Supplier", "InsertSupplier", k & "S"}), ({"MedGroup", "InsertMedGroup", k & "M"}), ({"MedCategory", "InsertMedCategory", k & "C"}), ({"GenComB", "InsertGenComb", k & "G"})}
             Dim _list = _browser.Method("LoadAjax", New With {.paramData = New With {.Type = _case(0), .sFilter = k, .CtrlId = "box"}})
             Assert.Contains(_case(1) & "('", _list)
             Assert.Contains("','" & _case(2) & "', 'box');", _list)
             Assert.Contains("<span style='color:red'>", _list)
+            Assert.DoesNotContain("o'neil", _list.ToLower())
         Next
         Assert.Contains("No Data Found", _browser.Method("LoadAjax", New With {.paramData = New With {.Type = "Supplier", .sFilter = k & "none", .CtrlId = "box"}}))
     End Sub
