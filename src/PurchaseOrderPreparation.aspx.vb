@@ -249,7 +249,7 @@ Public Class PharmacyStore_PurchaseOrderPreparation
                 Next
             End If
             Dim _dv As New DataView
-            _dtOrderItemsFinal = _dtOrderItemsFinal.AsEnumerable().OrderBy(Function(row) _
+            If _dtOrderItemsFinal.Rows.Count > 0 Then _dtOrderItemsFinal = _dtOrderItemsFinal.AsEnumerable().OrderBy(Function(row) _
  If(Integer.TryParse(CStr(row.Field(Of String)("Slno")), 0) = True, Integer.Parse(CStr(row.Field(Of String)("Slno"))), Integer.MinValue) _
 ).ThenBy(Function(row) row.Field(Of String)("SupplierName") _
 ).ThenBy(Function(row) row.Field(Of String)("ItemName")).CopyToDataTable()

@@ -32,11 +32,12 @@ Public Class PageTests
         Site.AddItem(k, k & "B", k & "C", k & "G", 50, 0, 20, 30, 40)
         Site.AddItem(k, k & "D", k & "E", k & "G", 0, 0, 20, 30, 40)
         Site.AddPurchase(k & "P", k & "A", k, k & "S", 10, 2, 12.5, 10, 2)
-        Dim _fields = Site.Fields(Process(_browser, _browser.SignIn(k), k & "C", "cmbReordertype", "max", "cmbPorderCalc", "SO"))
+        Dim _html = Process(_browser, _browser.SignIn(k), k & "C", "cmbReordertype", "max", "cmbPorderCalc", "SO"), _fields = Site.Fields(_html)
         Assert.Equal({k & "A", k & "B"}, {_fields("rptOrderItems$ctl00$hidItemCode"), _fields("rptOrderItems$ctl01$hidItemCode")})
         Assert.False(_fields.ContainsKey("rptOrderItems$ctl02$hidItemCode"))
         Assert.Equal({"25", "12.50", "2.00", k & "S Pharma", k & "S"}, {"hidORNreOrder", "txtPurRate", "txtFreeQty", "txtSupplierName", "hidSupplierCode"}.Select(Function(n) _fields("rptOrderItems$ctl00$" & n)))
         Assert.Equal("0", _fields("rptOrderItems$ctl01$hidORNreOrder"))
+        Assert.False(Site.Fields(Process(_browser, _html, k & "X")).ContainsKey("rptOrderItems$ctl00$hidItemCode"))
     End Sub
 
     <Fact>
