@@ -518,6 +518,7 @@ Public Class PharmacyStore_PurchaseOrderPreparation
             End If
         Catch ex As Exception
             _genfun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
+            cmdSave.Disabled = False
             _genfun.RunScript(Me, "ShowError('Warning','Save failed');", False)
         End Try
     End Sub
