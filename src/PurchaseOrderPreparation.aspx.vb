@@ -82,7 +82,6 @@ Public Class PharmacyStore_PurchaseOrderPreparation
             Dim _dtIssuedDataSelected As New DataTable
             Dim _dtLastPurchaseDetails As New DataTable
             Dim _dtLastPurchaseDetailsSelected As New DataTable
-            Dim _dtPoData As New DataTable
             Dim _financialYear = New Cylaza.Mediware.CAS.Domain.SettingsBLL().GetFinancialYear(DateTime.Now.Date)
             Dim _PSBLL As New Cylaza.Mediware.CAS.Domain.PharmacyStoreBLL()
             Dim _aString As New DateTime
@@ -175,7 +174,6 @@ Public Class PharmacyStore_PurchaseOrderPreparation
                     End If
 
 
-                    Dim _reorderDate As String = Trim(hidSelectedDate.Value) & " 23:59:59"
                     Dim _orderNumber As Long = 0
 
                     If buildOrder Then
@@ -248,7 +246,6 @@ Public Class PharmacyStore_PurchaseOrderPreparation
 
                 Next
             End If
-            Dim _dv As New DataView
             If _dtOrderItemsFinal.Rows.Count > 0 Then _dtOrderItemsFinal = _dtOrderItemsFinal.AsEnumerable().OrderBy(Function(row) _
  If(Integer.TryParse(CStr(row.Field(Of String)("Slno")), 0) = True, Integer.Parse(CStr(row.Field(Of String)("Slno"))), Integer.MinValue) _
 ).ThenBy(Function(row) row.Field(Of String)("SupplierName") _
@@ -292,8 +289,6 @@ Public Class PharmacyStore_PurchaseOrderPreparation
         Dim _dt As New DataTable
         Dim _PSBLL As New Cylaza.Mediware.CAS.Domain.PharmacyStoreBLL
         Dim sb As New System.Text.StringBuilder()
-        sb.Append("")
-        Dim sURL As String = ""
         _gen.CheckSession()
         Try
             Select Case paramData("Type")
@@ -427,7 +422,6 @@ Public Class PharmacyStore_PurchaseOrderPreparation
         Try
             Dim _lstPOPdata As New List(Of POprepIndentPODto)
             Dim _finanacialyear = New Cylaza.Mediware.CAS.Domain.SettingsBLL().GetFinancialYear(DateTime.Now.Date)
-            Dim _pharmStoredat As New POprepDatas
             Dim _directPO As Boolean = False
             If (LCase(Trim(hidchkStatusDirectPO.Value))) = "y" Then
                 _directPO = True
@@ -572,8 +566,6 @@ Public Class PharmacyStore_PurchaseOrderPreparation
         Dim _gen As New GenFunction
         Dim _dt As New DataTable
         Dim sb As New System.Text.StringBuilder()
-        sb.Append("")
-        Dim sURL As String = ""
         Dim storeCounter = HttpContext.Current.Session("StoreCounter")
         Try
 
@@ -622,8 +614,6 @@ Public Class PharmacyStore_PurchaseOrderPreparation
         Dim _gen As New GenFunction
         Dim _dt As New DataTable
         Dim sb As New System.Text.StringBuilder()
-        sb.Append("")
-        Dim sURL As String = ""
         Dim storeCounter = HttpContext.Current.Session("StoreCounter")
         Try
 
@@ -668,8 +658,6 @@ Public Class PharmacyStore_PurchaseOrderPreparation
         Dim _gen As New GenFunction
         Dim _dt As New DataTable
         Dim sb As New System.Text.StringBuilder()
-        sb.Append("")
-        Dim sURL As String = ""
         Dim storeCounter = HttpContext.Current.Session("StoreCounter")
         Try
 
@@ -715,8 +703,6 @@ Public Class PharmacyStore_PurchaseOrderPreparation
         Dim _dt As New DataTable
         Dim _dtFullData As New DataTable
         Dim sb As New System.Text.StringBuilder()
-        sb.Append("")
-        Dim sURL As String = ""
         Dim storeCounter = HttpContext.Current.Session("StoreCounter")
         Dim _genericCode As String = ""
         Dim _genericDescription As String = ""

@@ -42,7 +42,4 @@ Namespace Cylaza.Mediware.CAS.Domain
         Public Property ORincslno As String
         Public Property ORmhcode As String
     End Class
-
-    Public Class POprepDatas
-    End Class
 End Namespace
