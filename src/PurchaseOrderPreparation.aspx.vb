@@ -83,7 +83,6 @@ Public Class PharmacyStore_PurchaseOrderPreparation
             Dim _dtLastPurchaseDetails As New DataTable
             Dim _dtLastPurchaseDetailsSelected As New DataTable
             Dim _financialYear = New Cylaza.Mediware.CAS.Domain.SettingsBLL().GetFinancialYear(DateTime.Now.Date)
-            Dim _PSBLL As New Cylaza.Mediware.CAS.Domain.PharmacyStoreBLL()
             Dim _aString As New DateTime
             Dim _QOH As Integer
             Dim _ReOrdqty As Integer
@@ -91,7 +90,7 @@ Public Class PharmacyStore_PurchaseOrderPreparation
 
             _dtIssuedData = New Cylaza.Mediware.CAS.Domain.PharmacyStoreBLL().GetDateWiseOrderData(_aString, "")
 
-            _dtLastPurchaseDetails = DirectCast(New Cylaza.Mediware.CAS.Domain.PharmacyStoreBLL().GetLastPurchaseDetails(), DataTable)
+            _dtLastPurchaseDetails = New Cylaza.Mediware.CAS.Domain.PharmacyStoreBLL().GetLastPurchaseDetails()
 
             _dtOrderItemsFinal.Columns.Add("Slno")
             _dtOrderItemsFinal.Columns.Add("Category")
@@ -157,7 +156,7 @@ Public Class PharmacyStore_PurchaseOrderPreparation
                     If LCase(Trim(hidOrderCalc.Value)) = "s" Then
                         _ornReorder = (_ReOrdqty - Val(_dtOrderItems.Rows(_rowIndex).Item("ITN_QOH")))
                     Else
-                        _ornReorder = (((_ReOrdqty - _QOH) - Val(_dtOrderItems.Rows(_rowIndex).Item("ITN_QOH"))))
+                        _ornReorder = (_ReOrdqty - _QOH) - Val(_dtOrderItems.Rows(_rowIndex).Item("ITN_QOH"))
                     End If
 
                     If (_ornReorder < 0) Then
@@ -196,7 +195,7 @@ Public Class PharmacyStore_PurchaseOrderPreparation
 
                             If _dtIssuedDataSelected.Rows.Count > 0 Then
                                 If Not IsDBNull(_dtIssuedDataSelected.Rows(0).Item("ORN_MANUAL")) Then
-                                    _orderNumber = Val(Trim((_dtIssuedDataSelected.Rows(0).Item("ORN_MANUAL"))))
+                                    _orderNumber = Val(Trim(_dtIssuedDataSelected.Rows(0).Item("ORN_MANUAL")))
                                 End If
 
                             End If
@@ -247,7 +246,7 @@ Public Class PharmacyStore_PurchaseOrderPreparation
                 Next
             End If
             If _dtOrderItemsFinal.Rows.Count > 0 Then _dtOrderItemsFinal = _dtOrderItemsFinal.AsEnumerable().OrderBy(Function(row) _
- If(Integer.TryParse(CStr(row.Field(Of String)("Slno")), 0) = True, Integer.Parse(CStr(row.Field(Of String)("Slno"))), Integer.MinValue) _
+ If(Integer.TryParse(row.Field(Of String)("Slno"), 0) = True, Integer.Parse(row.Field(Of String)("Slno")), Integer.MinValue) _
 ).ThenBy(Function(row) row.Field(Of String)("SupplierName") _
 ).ThenBy(Function(row) row.Field(Of String)("ItemName")).CopyToDataTable()
             Session("OrderItems") = _dtOrderItemsFinal
@@ -256,8 +255,7 @@ Public Class PharmacyStore_PurchaseOrderPreparation
 
             Return True
         Catch ex As Exception
-            Dim _gen As New GenFunction
-            _gen.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
+            _genfun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
             Return False
         End Try
     End Function
@@ -438,7 +436,7 @@ Public Class PharmacyStore_PurchaseOrderPreparation
                     _pharmstoreObj.INMslno = ""
                     _pharmstoreObj.INMno = ""
                     _pharmstoreObj.INMdate = _DateTimeNow
-                    _pharmstoreObj.INMoucode = UCase(Trim((hidOutlet.Value)))
+                    _pharmstoreObj.INMoucode = UCase(Trim(hidOutlet.Value))
                     _pharmstoreObj.INMtype = "S"
                     _pharmstoreObj.INMremarks = ""
                     _pharmstoreObj.INMcancel = "N"
