@@ -83,12 +83,12 @@ Public Class PharmacyStore_PurchaseOrderPreparation
             Dim _dtLastPurchaseDetails As New DataTable
             Dim _dtLastPurchaseDetailsSelected As New DataTable
             Dim _financialYear = New Cylaza.Mediware.CAS.Domain.SettingsBLL().GetFinancialYear(DateTime.Now.Date)
-            Dim _aString As New DateTime
+            Dim _DateTimeNow As New DateTime
             Dim _QOH As Integer
             Dim _ReOrdqty As Integer
-            _genfun.ConvertToDate(_genfun.GetDateString(DateTime.Now, "dd/MM/yyyy HH:mm:ss"), _aString, "dd/MM/yyyy HH:mm:ss")
+            _genfun.ConvertToDate(_genfun.GetDateString(DateTime.Now, "dd/MM/yyyy HH:mm:ss"), _DateTimeNow, "dd/MM/yyyy HH:mm:ss")
 
-            _dtIssuedData = New Cylaza.Mediware.CAS.Domain.PharmacyStoreBLL().GetDateWiseOrderData(_aString, "")
+            _dtIssuedData = New Cylaza.Mediware.CAS.Domain.PharmacyStoreBLL().GetDateWiseOrderData(_DateTimeNow, "")
 
             _dtLastPurchaseDetails = New Cylaza.Mediware.CAS.Domain.PharmacyStoreBLL().GetLastPurchaseDetails()
 
